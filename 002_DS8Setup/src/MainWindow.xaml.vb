@@ -1468,7 +1468,8 @@ Public Class MainWindow
 
             ' For Uninstall, the reader is left running until the worker closes the pipe, because
             ' the status text set here has the uninstall worker carry on after the launched
-            ' process has exited.
+            ' process has exited. A pipe that is not connected when the process exits has no
+            ' worker to wait for, so the linked token ends the reader's wait for a connection.
             If action = SetupAction.Uninstall AndAlso
                hostedReaderTask IsNot Nothing Then
                 StatusText.Text =
@@ -1477,6 +1478,9 @@ Public Class MainWindow
                 StatusDescriptionText.Text =
                     "Le worker de désinstallation poursuit " &
                     "l'opération dans cette fenêtre."
+                If Not hostedPipe.IsConnected Then
+                    linkedCancellation.Cancel()
+                End If
                 Await hostedReaderTask
 
                 ' A Result line from the pipe replaces the process exit code. When the worker sent

@@ -116,7 +116,8 @@ Namespace Services
             <DataMember(Name:="ApplicationExecutable")>
             Public Property ApplicationExecutable As String
             ''' <summary>
-            ''' ExePath is applied to InstallationPath, not to ApplicationExecutable.
+            ''' ExePath is applied to InstallationPath. Without ApplicationExecutable, the default
+            ''' executable is then sought under ExePath.
             ''' </summary>
             <DataMember(Name:="ExePath")>
             Public Property ExePath As String
@@ -142,7 +143,11 @@ Namespace Services
                     ' GetFullPath resolves relative values against the current directory. Fields
                     ' assigned before a failing one keep their new value.
                     If Not String.IsNullOrWhiteSpace(configuration.ApplicationExecutable) Then result.ApplicationExecutable = Path.GetFullPath(configuration.ApplicationExecutable)
-                    If Not String.IsNullOrWhiteSpace(configuration.ExePath) Then result.InstallationPath = Path.GetFullPath(configuration.ExePath)
+                    If Not String.IsNullOrWhiteSpace(configuration.ExePath) Then
+                        result.InstallationPath = Path.GetFullPath(configuration.ExePath)
+                        ' Cleared so that Detect puts the default executable name under ExePath.
+                        If String.IsNullOrWhiteSpace(configuration.ApplicationExecutable) Then result.ApplicationExecutable = Nothing
+                    End If
                     If Not String.IsNullOrWhiteSpace(configuration.DsLivePath) Then result.DsLivePath = Path.GetFullPath(configuration.DsLivePath)
                     If Not String.IsNullOrWhiteSpace(configuration.DsArchivePath) Then result.DsArchivePath = Path.GetFullPath(configuration.DsArchivePath)
                 End Using
