@@ -335,10 +335,10 @@ Namespace Services
         ''' Fetches and validates the manifest only. No archive is downloaded and nothing is written
         ''' to disk.
         ''' </summary>
-        Public Async Function GetManifestAsync(cancellationToken As Threading.CancellationToken) As Task(Of BootstrapManifest)
-            Dim Manifest = Await DownloadManifestAsync(cancellationToken)
-            ValidateManifest(Manifest)
-            Return Manifest
+        Public Async Function GetManifestAsync(cancellationToken As CancellationToken) As Task(Of BootstrapManifest)
+            Dim manifest = Await DownloadManifestAsync(cancellationToken)
+            ValidateManifest(manifest)
+            Return manifest
         End Function
         Private Async Function DownloadManifestAsync(
                                                      cancellationToken As CancellationToken) As Task(Of BootstrapManifest)
