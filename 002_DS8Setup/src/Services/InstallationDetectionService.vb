@@ -37,7 +37,7 @@ Namespace Services
                 .DsArchivePath = Path.Combine(productRoot, "DSArchive")
             }
             result.ApplicationExecutable = Path.Combine(result.InstallationPath, "Contoso.exe")
-            Dim indices As New List(Of String)()
+            Dim evidenceItems As New List(Of String)()
             Dim configurationEvidence As String = Nothing
 
             ' Once the JSON file exists, the legacy XML is never read, even if the JSON turns out
@@ -60,7 +60,7 @@ Namespace Services
 
             Dim hasExecutable As Boolean = File.Exists(result.ApplicationExecutable)
             If hasExecutable Then
-                indices.Add($"application : {result.ApplicationExecutable}")
+                evidenceItems.Add($"application : {result.ApplicationExecutable}")
                 ' FileVersion is Nothing when the file has no version resource. The trace line
                 ' below prints that as empty.
                 result.Version = FileVersionInfo.GetVersionInfo(result.ApplicationExecutable).FileVersion
@@ -70,8 +70,8 @@ Namespace Services
             ' rather than throwing.
             result.DatabaseServiceInstalled = ServiceExists("ISDb") OrElse ServiceExists("ISDB")
             result.NetworkServiceInstalled = ServiceExists("ISNetworkSvc")
-            If result.DatabaseServiceInstalled Then indices.Add("service Windows ISDB")
-            If result.NetworkServiceInstalled Then indices.Add("service Windows ISNetworkSvc")
+            If result.DatabaseServiceInstalled Then evidenceItems.Add("service Windows ISDB")
+            If result.NetworkServiceInstalled Then evidenceItems.Add("service Windows ISNetworkSvc")
 
             ' This only means a configuration file existed. It stays True even if parsing that
             ' file failed.
@@ -79,20 +79,20 @@ Namespace Services
             Dim hasInstallDirectory As Boolean = Directory.Exists(result.InstallationPath)
             Dim hasDsLiveDirectory As Boolean = Directory.Exists(result.DsLivePath)
             Dim hasDsArchiveDirectory As Boolean = Directory.Exists(result.DsArchivePath)
-            If hasInstallDirectory Then indices.Add($"répertoire de l'application : {result.InstallationPath}")
-            If hasDsLiveDirectory Then indices.Add($"données DSLive : {result.DsLivePath}")
-            If hasDsArchiveDirectory Then indices.Add($"données DSArchive : {result.DsArchivePath}")
+            If hasInstallDirectory Then evidenceItems.Add($"répertoire de l'application : {result.InstallationPath}")
+            If hasDsLiveDirectory Then evidenceItems.Add($"données DSLive : {result.DsLivePath}")
+            If hasDsArchiveDirectory Then evidenceItems.Add($"données DSArchive : {result.DsArchivePath}")
 
             ' Every piece of evidence except the configuration file counts here.
-            Dim hasPartialIndex As Boolean = hasExecutable OrElse hasInstallDirectory OrElse hasDsLiveDirectory OrElse
+            Dim hasPartialEvidence As Boolean = hasExecutable OrElse hasInstallDirectory OrElse hasDsLiveDirectory OrElse
                 hasDsArchiveDirectory OrElse result.DatabaseServiceInstalled OrElse result.NetworkServiceInstalled
             ' La configuration historique ne doit pas suffire à conclure seule : elle peut survivre à une désinstallation.
-            If hasConfiguration AndAlso hasPartialIndex Then indices.Insert(0, configurationEvidence)
+            If hasConfiguration AndAlso hasPartialEvidence Then evidenceItems.Insert(0, configurationEvidence)
 
             ' The executable alone decides Installed, whatever the services and data folders show.
             If hasExecutable Then
                 result.State = InstallationState.Installed
-            ElseIf hasPartialIndex Then
+            ElseIf hasPartialEvidence Then
                 result.State = InstallationState.PartialInstallation
             Else
                 result.State = InstallationState.NotInstalled
@@ -103,7 +103,7 @@ Namespace Services
 
             ' Configuration evidence comes first when present. For example: "configuration
             ' ISUpdate : … ; application : …".
-            result.Evidence = If(indices.Count = 0, "aucun composant détecté", String.Join(" ; ", indices))
+            result.Evidence = If(evidenceItems.Count = 0, "aucun composant détecté", String.Join(" ; ", evidenceItems))
             SetupTrace.Write("DETECTION", $"État={result.State.ToString()}; Version={If(result.Version, String.Empty)}; Application={result.ApplicationExecutable}; Indices={result.Evidence}.")
             Return result
         End Function
