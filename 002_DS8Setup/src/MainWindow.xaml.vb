@@ -1005,7 +1005,7 @@ Public Class MainWindow
         DetailText.Text =
             If(exitCode = SetupExitCode.Cancelled,
                "Opération annulée",
-               If(CInt(exitCode) = 0,
+               If(exitCode = SetupExitCode.Success,
                   "Aucune modification nécessaire",
                   "Échec de l'opération"))
         ActionPanel.Visibility = Visibility.Collapsed
